@@ -5,7 +5,7 @@ Public Class Application
         MyBase.OnStartup(e)
 
         ' The application exits when the main window closes, even if other windows remain open.
-        ShutdownMode = Windows.ShutdownMode.OnMainWindowClose
+        ShutdownMode = System.Windows.ShutdownMode.OnMainWindowClose
 
         '
         Dim MainWindowVM As New MainWindowVM()

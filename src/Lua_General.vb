@@ -24,6 +24,11 @@ Public Module Lua_General
         state.Register("RdsPublishAsync", func_RdsPublishAsync)
         state.Register("ComReadShortVar", func_ComReadShortVar)
         state.Register("ComWriteShortVar", func_ComWriteShortVar)
+        state.Register("ComReadBitVar", func_ComReadBitVar)
+        state.Register("ComReadDoubleVar", func_ComReadDoubleVar)
+        state.Register("ComWriteBitVar", func_ComWriteBitVar)
+        state.Register("ComWriteDoubleVar", func_ComWriteDoubleVar)
+        state.Register("ExecProcess", func_ExecProcess)
         Return True
     End Function
 #Region " --------------------------- Ente solutore --------------------------------------- "
@@ -45,6 +50,11 @@ Public Module Lua_General
     Friend func_RdsPublishAsync As LuaFunction = AddressOf Lua_RdsPublishAsync
     Friend func_ComReadShortVar As LuaFunction = AddressOf Lua_ComReadShortVar
     Friend func_ComWriteShortVar As LuaFunction = AddressOf Lua_ComWriteShortVar
+    Friend func_ComReadBitVar As LuaFunction = AddressOf Lua_ComReadBitVar
+    Friend func_ComReadDoubleVar As LuaFunction = AddressOf Lua_ComReadDoubleVar
+    Friend func_ComWriteBitVar As LuaFunction = AddressOf Lua_ComWriteBitVar
+    Friend func_ComWriteDoubleVar As LuaFunction = AddressOf Lua_ComWriteDoubleVar
+    Friend func_ExecProcess As LuaFunction = AddressOf Lua_ExecProcess
     ' --------------------------------------------------------------------------------
     Private m_sLogPath As String
     Private m_Lock_OutLog As New Object
@@ -359,7 +369,7 @@ Public Module Lua_General
         Dim m_double_value As Double = 0
 
         If MacManAdd.ReadDoubleVar(nVariable, m_double_value, 1) Then
-            Lua.PushBoolean(m_double_value <> 0)
+            Lua.PushNumber(m_double_value)
             Return 1
         End If
         Return 0

@@ -17,6 +17,8 @@ Public Class MainWindowV
                 ' Disattivo il Timer del FiniteStateMachineManager
                 m_MainWindowVM.FiniteStateMachineManager.ResetFiniteStateMachineTimer()
             End If
+            ' Gives the instance slot back in Supervisor.ini.
+            m_MainWindowVM.MainWindowM.Close()
         End If
         '
         LuaManager.Close()
