@@ -1,3 +1,2 @@
 -- Machine-state script: FiniteStateMachineManager runs it at start-up, then once a second.
 nMachineStateTicks = (nMachineStateTicks or 0) + 1
-nMachine1Word = ComReadShortVar(1, 1)
