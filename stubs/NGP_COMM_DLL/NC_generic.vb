@@ -13,7 +13,7 @@ Namespace NC
 
         Public Function ReadBitVar(ByVal nVarAddr As Integer, ByVal nBit As Integer, ByRef bResult As Boolean, ByVal nOption As Integer) As Boolean
             Dim nValue As Short = 0
-            m_ShortVars.TryGetValue(nVarAddr, nValue)
+            ReadShortVar(nVarAddr, nValue, nOption)
             bResult = (nValue And (1 << nBit)) <> 0
             Return True
         End Function
@@ -29,8 +29,9 @@ Namespace NC
         End Function
 
         Public Function WriteBitVar(ByVal nVarAddr As Integer, ByVal nBit As Integer, ByVal bValue As Boolean, ByVal nOption As Integer) As Boolean
-            Dim nValue As Integer = 0
-            If m_ShortVars.ContainsKey(nVarAddr) Then nValue = m_ShortVars(nVarAddr)
+            Dim nWord As Short = 0
+            ReadShortVar(nVarAddr, nWord, nOption)
+            Dim nValue As Integer = nWord
             If bValue Then nValue = nValue Or (1 << nBit) Else nValue = nValue And Not (1 << nBit)
             nValue = nValue And &HFFFF
             If nValue > Short.MaxValue Then nValue -= &H10000
