@@ -27,6 +27,7 @@ Friend Module ExecProcessManager
                 i += 1
             End While
         End If
+        ExeProcess.Dispose()
         Return bExecCompleted
 
     End Function

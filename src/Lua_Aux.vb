@@ -74,7 +74,7 @@ Friend Module Lua_Aux
         OblanorOutLog("Lua argument " & nIndex.ToString & " missing or not a " & sExpected)
     End Sub
     Friend Sub LuaCheckParam(ByVal Lua As Lua, ByVal nIndex As Integer, ByRef sValue As String)
-        If Lua.IsString(nIndex) Then sValue = Lua.ToString(nIndex, False) Else LuaBadParam(nIndex, "string")
+        If Lua.IsStringOrNumber(nIndex) Then sValue = Lua.ToString(nIndex, False) Else LuaBadParam(nIndex, "string")
     End Sub
     Friend Sub LuaCheckParam(ByVal Lua As Lua, ByVal nIndex As Integer, ByRef nValue As Integer)
         If Lua.IsInteger(nIndex) Then nValue = CInt(Lua.ToInteger(nIndex)) Else LuaBadParam(nIndex, "integer")

@@ -212,17 +212,17 @@ Public Module Lua_General
         Dim Lua As Lua = Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim nValue As Integer = 0
+        Dim sValue As String = ""
         Dim sIniFilePath As String = ""
 
         LuaCheckParam(Lua, 1, sSection)
         LuaCheckParam(Lua, 2, sKey)
-        ' The value is held as an Integer before it is written.
-        LuaCheckParam(Lua, 3, nValue)
+        ' A number is written as its text.
+        LuaCheckParam(Lua, 3, sValue)
         LuaCheckParam(Lua, 4, sIniFilePath)
         LuaClearStack(Lua)
         '
-        Dim bVal As Boolean = GenInterface.WritePrivateProfileString(sSection, sKey, nValue, sIniFilePath)
+        Dim bVal As Boolean = GenInterface.WritePrivateProfileString(sSection, sKey, sValue, sIniFilePath)
         ' The script receives the result of the write as a boolean.
         LuaSetParam(Lua, bVal)
         Return 1

@@ -39,6 +39,8 @@ Public Class MEFImporter(Of T)
     Protected Sub DoImport(path As String)
         Dim catalog As New AggregateCatalog()
 
+        ' The folder asked for here is the one loaded.
+        directoryCatalog = New DirectoryCatalog(path)
         catalog.Catalogs.Add(directoryCatalog)
         catalog.Catalogs.Add(New AssemblyCatalog(Assembly.GetExecutingAssembly()))
 

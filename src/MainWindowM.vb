@@ -297,12 +297,12 @@ Public Class MainWindowM
 
         ' The shared mutex serialises the read-modify-write of the Instances mask with other
         ' processes. The wait gives up after one second.
-        m_objMutex.WaitOne(1000)
+        m_objMutex?.WaitOne(1000)
         Dim nActualI As Integer = IniFile.GetMainPrivateProfileInt("General", "Instances", 0)
         ' Clears this instance's bit: instance 1 subtracts 1, instance 2 subtracts 2.
         nActualI -= 1 << (m_nInstance - 1)
         Call IniFile.WriteMainPrivateProfileString("General", "Instances", nActualI.ToString())
-        m_objMutex.ReleaseMutex()
+        m_objMutex?.ReleaseMutex()
 
         If Not IsNothing(m_objMutex) Then m_objMutex.Close()
 
@@ -391,15 +391,17 @@ Public Module LuaManager
 
         'Gestione errore di calling del file Lua
         If nl <> Nothing Then
-            sErrExe = m_state.ToString(1)
+            sErrExe = m_state.ToString(-1)
+            m_state.Pop(1)
             OblanorOutLog("Fail loading file: " + sPath + "ERROR:" + sErrExe)
+            Return False
         End If
 
-        ' No arguments, -1 keeps every value the chunk returns, and there is no message handler.
-        nl = m_state.PCall(0, -1, 0)
+        ' No arguments, no value the chunk returns is kept, and there is no message handler.
+        nl = m_state.PCall(0, 0, 0)
         If nl <> Nothing Then
 
-            sErrExe = m_state.ToString(1)
+            sErrExe = m_state.ToString(-1)
 
             m_state.Pop(1)
 
@@ -429,8 +431,11 @@ Public Module LuaManager
 
             m_state.GetGlobal(sNameTbl)
 
-            ' Returns False when the first part is not a table.
-            If Not m_state.IsTable(-1) Then Return False
+            ' Returns False when the first part is not a table, once that value is popped.
+            If Not m_state.IsTable(-1) Then
+                m_state.Pop(1)
+                Return False
+            End If
 
             ' GetField pushes the function above the table. Copy writes it over the table slot and
             ' Pop drops the duplicate, leaving only the function, as in the global case.
@@ -449,8 +454,8 @@ Public Module LuaManager
             For Each obj In Params
 
                 ' Values are matched by exact runtime type: Integer becomes a Lua integer, Double
-                ' a Lua number.
-                Dim ty = obj.GetType()
+                ' a Lua number. Nothing and any other type arrive as nil, so each keeps its place.
+                Dim ty = obj?.GetType()
                 If ty Is GetType(Boolean) Then
                     m_state.PushBoolean(CBool(obj))
                 ElseIf ty Is GetType(Integer) Then
@@ -459,13 +464,16 @@ Public Module LuaManager
                     m_state.PushNumber(CDbl(obj))
                 ElseIf ty Is GetType(String) Then
                     m_state.PushString(CStr(obj))
+                Else
+                    m_state.PushNil()
                 End If
             Next
         End If
 
 
-        ' -1 keeps all results on the stack. The call pops the function and its arguments.
-        Dim nl As KeraLua.LuaStatus = m_state.PCall(pcount, -1, 0)
+        ' nReturns results stay on the stack for the caller. The call pops the function and its
+        ' arguments.
+        Dim nl As KeraLua.LuaStatus = m_state.PCall(pcount, nReturns, 0)
 
         If nl = KeraLua.LuaStatus.OK Then
             Return True

@@ -22,9 +22,15 @@ Public Class LuaManagerTests
         Assert.True(LuaManager.GetGlobVar("kn", n) AndAlso n = 3)
         Assert.True(LuaManager.GetGlobVar("kd", d) AndAlso d = 2.5)
         Assert.True(LuaManager.GetGlobVar("ks", s) AndAlso s = "x")
+        Assert.True(LuaManager.ExecLuaFunction("Keep", 0, {CLng(4), "y"}))
+        Assert.True(LuaManager.GetGlobVar("kn", s) AndAlso s = "y")
 
         Assert.True(LuaManager.ExecLuaFunction("Tbl.Twice", 0, {21}))
         Assert.True(LuaManager.GetGlobVar("twice", n) AndAlso n = 42)
+
+        Assert.True(RunScript("function Ret() return 1, 2 end return 3"))
+        Assert.True(LuaManager.ExecLuaFunction("Ret", 0, Nothing))
+        Assert.Equal(0, LuaManager.state.GetTop())
 
         Assert.False(LuaManager.ExecLuaFunction("Missing", 0, Nothing))
         Assert.Contains("Fail calling function: Missing", LogText())

@@ -37,6 +37,8 @@ Public Class StartupTests
         LuaManager.SetGlobVar("file", sFile)
         Assert.True(RunScript("iniPath = EntGetIniFile()" & vbLf &
                               "written = EntWriteStringToIni('Axis', 'Speed', 42, file)" & vbLf &
+                              "EntWriteStringToIni('Axis', 'Mode', 'fast', file)" & vbLf &
+                              "mode = EntGetStringFromIni('Axis', 'Mode', 'none', file)" & vbLf &
                               "n = EntGetNumberFromIni('Axis', 'Speed', 0, file)" & vbLf &
                               "s = EntGetStringFromIni('Axis', 'Speed', 'none', file)" & vbLf &
                               "nMissing = EntGetNumberFromIni('Axis', 'Missing', 7, file)" & vbLf &
@@ -46,6 +48,7 @@ Public Class StartupTests
         Assert.True(LuaManager.GetGlobVar("written", bValue) AndAlso bValue)
         Assert.True(LuaManager.GetGlobVar("n", nValue) AndAlso nValue = 42)
         Assert.True(LuaManager.GetGlobVar("s", sValue) AndAlso sValue = "42")
+        Assert.True(LuaManager.GetGlobVar("mode", sValue) AndAlso sValue = "fast")
         Assert.True(LuaManager.GetGlobVar("nMissing", nValue) AndAlso nValue = 7)
         Assert.True(LuaManager.GetGlobVar("sMissing", sValue) AndAlso sValue = "none")
     End Sub
