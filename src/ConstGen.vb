@@ -6,10 +6,10 @@ Public Module ConstGen
 #Region "3] DATA"
     ' File
     Public Const DAT_FILE_NAME As String = "DataRoot.Ini"
-    ' Section 1.2.1 DATA
+    ' Section DATA
     Public Const S_DATA As String = "Data"
     ' General
-    Public Const K_DATAROOT As String = "DataRoot"   ' 1.2.1.1
+    Public Const K_DATAROOT As String = "DataRoot"
 #End Region
 #Region "6] LICENCE"
     ' File

@@ -78,7 +78,7 @@ Public Module Lua_General
         Return True
     End Function
 #End Region
-#Region " --------------------------- 1.2.1.1 Funzioni generali [Lua] --------------------------- "
+#Region " --------------------------- Funzioni generali [Lua] --------------------------- "
     Private Function Lua_EntIs64bit(ByVal p As IntPtr) As Integer
         ' Ricavo Lua da IntPtr
         Dim Lua As Lua = Lua.FromIntPtr(p)

@@ -43,7 +43,7 @@ Public Class MainWindowVM
         m_FiniteStateMachineManager = New FiniteStateMachineManager
         ' When the value is not 1, RedisManager stays Nothing and the Lua Redis functions only log
         ' an error.
-        If IniFile.GetMainPrivateProfileInt(ConstIni.S_REDIS, ConstIni.K_ENABLED, 0) = 1 Then   ' 1.2.1.5
+        If IniFile.GetMainPrivateProfileInt(ConstIni.S_REDIS, ConstIni.K_ENABLED, 0) = 1 Then
             m_RedisManager = New RedisManager()
         End If
         '
