@@ -40,10 +40,10 @@ Public Module GenInterface
         ' formatting of the default text does not matter.
         GetPrivateProfileString(lpAppName, lpKeyName, dDefault.ToString(), sReturnedString, lpFileName)
         'verifico la presenza di commenti
-        Dim ntemp As Integer = sReturnedString.IndexOf(";")
+        Dim nCommentPos As Integer = sReturnedString.IndexOf(";")
         ' Text from ';' on is dropped: "2.5 ; mm" parses as 2.5, since Float allows surrounding
         ' spaces.
-        If ntemp >= 0 Then sReturnedString = sReturnedString.Remove(ntemp)
+        If nCommentPos >= 0 Then sReturnedString = sReturnedString.Remove(nCommentPos)
         Dim dresult As Double
 
         If Not Double.TryParse(sReturnedString, Globalization.NumberStyles.Float, Globalization.CultureInfo.InvariantCulture, dresult) Then

@@ -30,35 +30,35 @@ Public Module IniFile
 
 #Region "CONTROLLO DEL FILE DI INIZIALIZZAZIONE"
     '#########################################################################################
-    Public Function GetMainPrivateProfileInt(ByVal IpAppName As String, _
-                                             ByVal IpKeyName As String, _
+    Public Function GetMainPrivateProfileInt(ByVal lpAppName As String, _
+                                             ByVal lpKeyName As String, _
                                              ByVal nDefault As Integer) As Integer
         ' The API returns nDefault when the key or the file is missing.
-        Return GetPrivateProfileInt(IpAppName, IpKeyName, nDefault, m_sPath)
+        Return GetPrivateProfileInt(lpAppName, lpKeyName, nDefault, m_sPath)
     End Function
 
     '#########################################################################################
-    Public Function GetMainPrivateProfileDouble(ByVal IpAppName As String, _
-                                                     ByVal IpKeyName As String, _
+    Public Function GetMainPrivateProfileDouble(ByVal lpAppName As String, _
+                                                     ByVal lpKeyName As String, _
                                                      ByVal dDefault As Double) As Double
-        Return GetPrivateProfileDouble(IpAppName, IpKeyName, dDefault, m_sPath)
+        Return GetPrivateProfileDouble(lpAppName, lpKeyName, dDefault, m_sPath)
     End Function
 
     '#########################################################################################
-    Public Function GetMainPrivateProfileString(ByVal IpAppName As String, _
-                                                ByVal IpKeyName As String, _
-                                                ByVal IpDefault As String, _
-                                                ByRef IpString As String) As Integer
+    Public Function GetMainPrivateProfileString(ByVal lpAppName As String, _
+                                                ByVal lpKeyName As String, _
+                                                ByVal lpDefault As String, _
+                                                ByRef lpString As String) As Integer
         ' Uses the same 1024-character buffer as the shared wrapper, so longer values are cut.
-        Return GetPrivateProfileString(IpAppName, IpKeyName, IpDefault, IpString, m_sPath)
+        Return GetPrivateProfileString(lpAppName, lpKeyName, lpDefault, lpString, m_sPath)
     End Function
 
     '#########################################################################################
-    Public Function WriteMainPrivateProfileString(ByVal IpAppName As String, _
-                                                  ByVal IpKeyName As String, _
-                                                  ByRef IpString As String) As Boolean
+    Public Function WriteMainPrivateProfileString(ByVal lpAppName As String, _
+                                                  ByVal lpKeyName As String, _
+                                                  ByRef lpString As String) As Boolean
         ' The Instances mask is written through here as decimal text.
-        Return WritePrivateProfileString(IpAppName, IpKeyName, IpString, m_sPath)
+        Return WritePrivateProfileString(lpAppName, lpKeyName, lpString, m_sPath)
     End Function
 
 

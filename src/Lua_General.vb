@@ -305,20 +305,20 @@ Public Module Lua_General
         LuaCheckParam(Lua, 1, nVariable)
         LuaCheckParam(Lua, 2, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         ' Only 1 selects Machine1. Any other value, including 0 or 2, selects Machine2.
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        Dim m_short_value As Int16 = 0
+        Dim nValue As Int16 = 0
 
         ' On success one number is pushed. On failure there are no results, so the script sees
         ' nil.
-        If MacManAdd.ReadShortVar(nVariable, m_short_value, 1) Then
-            Lua.PushNumber(m_short_value)
+        If Machine.ReadShortVar(nVariable, nValue, 1) Then
+            Lua.PushNumber(nValue)
             Return 1
         End If
         Return 0
@@ -336,17 +336,17 @@ Public Module Lua_General
         LuaCheckParam(Lua, 2, nBit)
         LuaCheckParam(Lua, 3, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        Dim m_bool_value As Boolean = False
+        Dim bValue As Boolean = False
 
-        If MacManAdd.ReadBitVar(nVariable, nBit, m_bool_value, 1) Then
-            Lua.PushBoolean(m_bool_value)
+        If Machine.ReadBitVar(nVariable, nBit, bValue, 1) Then
+            Lua.PushBoolean(bValue)
             Return 1
         End If
         Return 0
@@ -359,17 +359,17 @@ Public Module Lua_General
         LuaCheckParam(Lua, 1, nVariable)
         LuaCheckParam(Lua, 2, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        Dim m_double_value As Double = 0
+        Dim dValue As Double = 0
 
-        If MacManAdd.ReadDoubleVar(nVariable, m_double_value, 1) Then
-            Lua.PushNumber(m_double_value)
+        If Machine.ReadDoubleVar(nVariable, dValue, 1) Then
+            Lua.PushNumber(dValue)
             Return 1
         End If
         Return 0
@@ -387,14 +387,14 @@ Public Module Lua_General
         LuaCheckParam(Lua, 2, nValue)
         LuaCheckParam(Lua, 3, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        If MacManAdd.WriteShortVar(nVariable, nValue, 1) Then
+        If Machine.WriteShortVar(nVariable, nValue, 1) Then
             Lua.PushBoolean(True)
             Return 1
         End If
@@ -416,14 +416,14 @@ Public Module Lua_General
         LuaCheckParam(Lua, 3, bValue)
         LuaCheckParam(Lua, 4, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        If MacManAdd.WriteBitVar(nVariable, nBit, bValue, 1) Then
+        If Machine.WriteBitVar(nVariable, nBit, bValue, 1) Then
             Lua.PushBoolean(True)
             Return 1
         End If
@@ -437,21 +437,21 @@ Public Module Lua_General
     Private Function Lua_ComWriteDoubleVar(ByVal p As IntPtr) As Integer
         Dim Lua As Lua = Lua.FromIntPtr(p)
         Dim nVariable As Integer = 0
-        Dim nValue As Double = 0.0
+        Dim dValue As Double = 0.0
         Dim nCom As Integer = 0
 
         LuaCheckParam(Lua, 1, nVariable)
-        LuaCheckParam(Lua, 2, nValue)
+        LuaCheckParam(Lua, 2, dValue)
         LuaCheckParam(Lua, 3, nCom)
         LuaClearStack(Lua)
-        Dim MacManAdd As NGP_COMM_DLL.NC.NC_generic
+        Dim Machine As NGP_COMM_DLL.NC.NC_generic
         If nCom = 1 Then
-            MacManAdd = refMainWindowVM.MachineManager.Machine1
+            Machine = refMainWindowVM.MachineManager.Machine1
         Else
-            MacManAdd = refMainWindowVM.MachineManager.Machine2
+            Machine = refMainWindowVM.MachineManager.Machine2
         End If
 
-        If MacManAdd.WriteDoubleVar(nVariable, nValue, 1) Then
+        If Machine.WriteDoubleVar(nVariable, dValue, 1) Then
             Lua.PushBoolean(True)
             Return 1
         End If

@@ -56,7 +56,7 @@ Public Class MEFImporter(Of T)
 
     Public Function LoadByMEF(path As String, name As String) As ICollection(Of T)
 
-        Dim [imports] As New List(Of T)
+        Dim Matches As New List(Of T)
 
         'Import via MEF
         DoImport(path)
@@ -65,11 +65,11 @@ Public Class MEFImporter(Of T)
 
             'controllo per richiesta opzionale nome specifico del plugin
             If O.Metadata.Name = name OrElse String.IsNullOrEmpty(name) Then
-                [imports].Add(O.Value)
+                Matches.Add(O.Value)
             End If
 
         Next
 
-        Return [imports]
+        Return Matches
     End Function
 End Class
