@@ -162,20 +162,20 @@ Public Class MainWindowM
 
         ' A zero return means the key is missing or empty, so the root goes back to the
         ' executable's folder.
-        If GetPrivateProfileString("Data", "DataRoot", "", m_sDataRoot, m_sDataRoot & "\DataRoot.Ini") = 0 Then m_sDataRoot = AppDomain.CurrentDomain.BaseDirectory
-        m_sConfigDir = m_sDataRoot + "\Config"
-        m_sScriptDir = m_sDataRoot + "\Script"
-        m_sTempDir = m_sDataRoot + "\Temp"
+        If GetPrivateProfileString(ConstGen.S_DATA, ConstGen.K_DATAROOT, "", m_sDataRoot, m_sDataRoot & "\" & ConstGen.DAT_FILE_NAME) = 0 Then m_sDataRoot = AppDomain.CurrentDomain.BaseDirectory
+        m_sConfigDir = m_sDataRoot + "\" + ConstGen.CONF_DIR
+        m_sScriptDir = m_sDataRoot + "\" + ConstGen.SCRIPT_DIR
+        m_sTempDir = m_sDataRoot + "\" + ConstGen.TEMP_DIR
         ' Supervisor.ini has to be set before ManageInstance, which reads and writes its Instances
         ' key.
-        IniFile.SetIniFile(m_sConfigDir & "\Supervisor.ini")
+        IniFile.SetIniFile(m_sConfigDir & "\" & ConstIni.INI_FILE_NAME)
 
-        m_sResourcesRoot = m_sDataRoot & "\Resources"
+        m_sResourcesRoot = m_sDataRoot & "\" & ConstGen.RES_DIR
         ' Must run before the log name is built, since the name carries the instance index.
         ManageInstance()
 
         'scelta file Log e definizione datapach                            ' file di log corrente
-        m_sLogFile = m_sTempDir + "\" + "Supervisor#.txt".Replace("#", m_nInstance.ToString)
+        m_sLogFile = m_sTempDir + "\" + ConstGen.GENLOG_FILE_NAME.Replace("#", m_nInstance.ToString)
         SetLogPath(m_sLogFile)
         If (System.IO.File.Exists(m_sLogFile)) Then
             Try
@@ -227,11 +227,11 @@ Public Class MainWindowM
             ' The first instance rewrites the mask to 1, dropping bits left by runs that ended
             ' without Close.
             m_nInstance = 1
-            Call IniFile.WriteMainPrivateProfileString("General", "Instances", m_nInstance.ToString())
+            Call IniFile.WriteMainPrivateProfileString(ConstIni.S_GENERAL, ConstIni.K_INSTANCES, m_nInstance.ToString())
         Else
             Dim nMaxI As Integer = GetMaxInstances()
             ' Instances is a bit mask: bit k-1 set means instance k is running.
-            Dim nActualI As Integer = IniFile.GetMainPrivateProfileInt("General", "Instances", 0)
+            Dim nActualI As Integer = IniFile.GetMainPrivateProfileInt(ConstIni.S_GENERAL, ConstIni.K_INSTANCES, 0)
             m_nInstance = 1
             Dim nCheck As Integer = 1
             ' Finds the lowest clear bit, but stops once the index exceeds MAX_INST. With mask 1
@@ -273,7 +273,7 @@ Public Class MainWindowM
             ' Past the check above the loop has stopped on a clear bit, so adding sets that bit:
             ' instance 1 adds 1, instance 2 adds 2.
             nActualI += 1 << (m_nInstance - 1)
-            Call IniFile.WriteMainPrivateProfileString("General", "Instances", nActualI.ToString())
+            Call IniFile.WriteMainPrivateProfileString(ConstIni.S_GENERAL, ConstIni.K_INSTANCES, nActualI.ToString())
         End If
 
     End Sub
@@ -298,10 +298,10 @@ Public Class MainWindowM
         ' The shared mutex serialises the read-modify-write of the Instances mask with other
         ' processes. The wait gives up after one second.
         m_objMutex?.WaitOne(1000)
-        Dim nActualI As Integer = IniFile.GetMainPrivateProfileInt("General", "Instances", 0)
+        Dim nActualI As Integer = IniFile.GetMainPrivateProfileInt(ConstIni.S_GENERAL, ConstIni.K_INSTANCES, 0)
         ' Clears this instance's bit: instance 1 subtracts 1, instance 2 subtracts 2.
         nActualI -= 1 << (m_nInstance - 1)
-        Call IniFile.WriteMainPrivateProfileString("General", "Instances", nActualI.ToString())
+        Call IniFile.WriteMainPrivateProfileString(ConstIni.S_GENERAL, ConstIni.K_INSTANCES, nActualI.ToString())
         m_objMutex?.ReleaseMutex()
 
         If Not IsNothing(m_objMutex) Then m_objMutex.Close()
