@@ -390,7 +390,7 @@ Public Module LuaManager
         Dim sErrExe As String = String.Empty
 
         'Gestione errore di calling del file Lua
-        If nl <> Nothing Then
+        If nl <> KeraLua.LuaStatus.OK Then
             sErrExe = m_state.ToString(-1)
             m_state.Pop(1)
             OblanorOutLog("Fail loading file: " + sPath + "ERROR:" + sErrExe)
@@ -399,7 +399,7 @@ Public Module LuaManager
 
         ' No arguments, no value the chunk returns is kept, and there is no message handler.
         nl = m_state.PCall(0, 0, 0)
-        If nl <> Nothing Then
+        If nl <> KeraLua.LuaStatus.OK Then
 
             sErrExe = m_state.ToString(-1)
 
