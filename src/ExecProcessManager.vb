@@ -6,7 +6,7 @@ Friend Module ExecProcessManager
         ExeProcess.StartInfo.RedirectStandardInput = False
         ExeProcess.StartInfo.RedirectStandardOutput = False
         ' Example: ("tool.exe", "C:\s\main.lua", "x") gives the arguments 1 "C:\s\main.lua" "x".
-        ExeProcess.StartInfo.Arguments = 1.ToString & " """ + sMainLuaPath + """ """ + sArguments + """"
+        ExeProcess.StartInfo.Arguments = "1 """ + sMainLuaPath + """ """ + sArguments + """"
 
         ExeProcess.StartInfo.UseShellExecute = False
         ' CreateNoWindow only takes effect because UseShellExecute is False.

@@ -9,7 +9,7 @@ Public Module IniFile
 
     Private m_sPath As String
 
-    Friend Sub SetIniFile(ByVal sPath)
+    Friend Sub SetIniFile(ByVal sPath As String)
         m_sPath = sPath
     End Sub
 
@@ -56,7 +56,7 @@ Public Module IniFile
     '#########################################################################################
     Public Function WriteMainPrivateProfileString(ByVal lpAppName As String, _
                                                   ByVal lpKeyName As String, _
-                                                  ByRef lpString As String) As Boolean
+                                                  ByVal lpString As String) As Boolean
         ' The Instances mask is written through here as decimal text.
         Return WritePrivateProfileString(lpAppName, lpKeyName, lpString, m_sPath)
     End Function

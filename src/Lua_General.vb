@@ -126,7 +126,6 @@ Public Module Lua_General
     Private Function Lua_EntCopyFile(ByVal p As IntPtr) As Integer
         ' Ricavo Lua da IntPtr
         Dim Lua As Lua = Lua.FromIntPtr(p)
-        Dim sValue As String
         Dim sFrom As String = ""
         Dim sTo As String = ""
         '
@@ -142,8 +141,7 @@ Public Module Lua_General
             bOk = True
         Catch ex As Exception
             bOk = False
-            sValue = "Lua_EntCopyFile from " & sFrom & " to " & sTo & " failed! " & ex.Message
-            OblanorOutLog(sValue)
+            OblanorOutLog("Lua_EntCopyFile from " & sFrom & " to " & sTo & " failed! " & ex.Message)
         End Try
         LuaSetParam(Lua, bOk)
         Return 1
@@ -191,7 +189,7 @@ Public Module Lua_General
         Dim Lua As Lua = Lua.FromIntPtr(p)
         Dim sSection As String = ""
         Dim sKey As String = ""
-        Dim sDefault As String = 0
+        Dim sDefault As String = "0"
         Dim sIniFilePath As String = ""
 
         ' The arguments follow the same order as the number variant: section, key, default, path.
@@ -229,7 +227,7 @@ Public Module Lua_General
     End Function
     '
     ' -------------
-    ' [Lua] Reds String methods
+    ' [Lua] Redis String methods
     ' -------------
 #Region "Redis"
     '
@@ -267,7 +265,7 @@ Public Module Lua_General
         End If
         Dim Lua As Lua = Lua.FromIntPtr(p)
         Dim sKey As String = ""
-        Dim sValue As String = 0
+        Dim sValue As String = "0"
         LuaCheckParam(Lua, 1, sKey)
         LuaCheckParam(Lua, 2, sValue)
         LuaClearStack(Lua)
@@ -285,7 +283,7 @@ Public Module Lua_General
         End If
         Dim Lua As Lua = Lua.FromIntPtr(p)
         Dim sChannel As String = ""
-        Dim sValue As String = 0
+        Dim sValue As String = "0"
         LuaCheckParam(Lua, 1, sChannel)
         LuaCheckParam(Lua, 2, sValue)
         LuaClearStack(Lua)

@@ -63,7 +63,7 @@ Public Class MainWindowVM
                                                IPluginControl)("Supervisor.Plugin.NorriRen",
                                                                "MainMenu")
         Dim LuaMan As IPluginLuaManager
-        LuaMan = Map.refMainWindowVM.GetLuaManager(Of IPluginLuaManager)("Supervisor.Plugin.NorriRen")
+        LuaMan = GetLuaManager(Of IPluginLuaManager)("Supervisor.Plugin.NorriRen")
         ' The plugin receives the shared Lua state.
         LuaMan.PlgInit(LuaManager.state)
         Dim ProjectV As IPluginControl
@@ -90,8 +90,6 @@ Public Class MainWindowVM
     Friend Function GetDictionary(Of T)(ByVal sPluginFileName As String) As Windows.ResourceDictionary
         Dim xT As Object
         xT = m_Loader.LoadByTag(Of T)(GetPathByName(sPluginFileName), "Dictionary").FirstOrDefault()
-        Dim xdict As Windows.ResourceDictionary = Nothing
-        xdict = TryCast(xT, Windows.ResourceDictionary)
         Return xT
     End Function
     Friend Function GetLuaManager(Of T)(ByVal sPluginFileName As String) As IPluginLuaManager
